@@ -1,6 +1,6 @@
 #Region "Imports"
 
-Imports ATVDrawUtils
+Imports DORLAZADrawUtils
 Imports AspenTech.EDR.Infrastructure.Interfaces
 Imports System.ComponentModel
 Imports System.Windows.Media
