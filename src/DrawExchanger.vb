@@ -148,8 +148,8 @@ Partial Friend Module DrawExchanger
                     ' Up/down crossflow streams widen the view by half a pass length. Other
                     ' crossflow directions lengthen it by the exchanger width.
                     If .CrossflowDirection(iScan) = CrossflowDirection.eUpDown Or .CrossflowDirection(iScan) = CrossflowDirection.eDownUp Then
-                        If fAddToWidth < .PassLength(.InletPassNumber(iScan)) Then fAddToWidth = 0.5 * .PassLength(.InletPassNumber(iScan))
-                        If fAddToWidth < .PassLength(.OutletPassNumber(iScan)) Then fAddToWidth = 0.5 * .PassLength(.OutletPassNumber(iScan))
+                        If fAddToWidth < 0.5 * .PassLength(.InletPassNumber(iScan)) Then fAddToWidth = 0.5 * .PassLength(.InletPassNumber(iScan))
+                        If fAddToWidth < 0.5 * .PassLength(.OutletPassNumber(iScan)) Then fAddToWidth = 0.5 * .PassLength(.OutletPassNumber(iScan))
                     Else
                         If fAddToLength < fExWidth Then fAddToLength = fExWidth
                     End If
@@ -510,7 +510,7 @@ Partial Friend Module DrawExchanger
                     End If
                     ' YMid sits A - B from F, on the side set by WhichHotDist, and marks where the
                     ' diagonal starts. It does not use jScan.
-                    YMid = F - (1 - WhichHotDist * 2) * (A - B) + FL * WhichHotDist
+                    YMid = F - (1 - WhichHotDist * 2) * (A - B) - FL * WhichHotDist
 
                     'draw the header
                     DrawBox(Drawing, SPlace * -fExWidth / 2, Y1, SPlace * fExWidth / 2, Y3)
