@@ -1,10 +1,6 @@
 ' Stand-in for the outside drawing library's DrawingBox: the WPF panel that EDRDraw draws its
 ' shapes on. It zooms about the visible centre inside scroll bars, and saves, copies and prints
 ' what is drawn.
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Media
-Imports System.Windows.Media.Imaging
 
 Namespace Global.AspenTech.EDR.Drawing
 
@@ -84,7 +80,6 @@ Namespace Global.AspenTech.EDR.Drawing
 
         Public Sub RefreshDiagramOnSizeChanged()
             Sheet.InvalidateMeasure()
-            UpdateLayout()
         End Sub
 
         Public Sub EnableScrollBar(enable As Boolean)

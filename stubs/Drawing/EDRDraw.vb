@@ -1,12 +1,6 @@
 ' Stand-in for the outside drawing library's EDRDraw: GDI-like pens, brushes and fonts chosen by
 ' handle, drawing in drawing units onto a DrawingBox or, while DXF is set, into the DXF file that
 ' OpenFile names.
-Imports System.Globalization
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Media
-Imports System.Windows.Shapes
-Imports AspenTech.EDR.Drawing
 
 Namespace Global.DORLAZADrawUtils
 
@@ -251,8 +245,10 @@ Namespace Global.DORLAZADrawUtils
                 Exit Sub
             End If
             Dim Height As Single = If(drawingType = DrawingType.eDrawingSheet, TextHeight, Font.Size)
-            Dim Block As New TextBlock With {.Text = St, .Foreground = New SolidColorBrush(ToColor(TextColour)),
-                                            .FontSize = If(Height > 0, Height * Draw.DiagramHeight / Math.Abs(YBottom - YTop), SystemFontPixels)}
+            Dim Pixels As Double = If(Height > 0, Height * Draw.DiagramHeight / Math.Abs(YBottom - YTop), SystemFontPixels)
+            ' Before the DrawingBox has a size, text has no size either.
+            If Not Pixels > 0 Then Exit Sub
+            Dim Block As New TextBlock With {.Text = St, .Foreground = New SolidColorBrush(ToColor(TextColour)), .FontSize = Pixels}
             Block.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
             ' The anchor's place in the text block, as an offset from the point.
             Dim dX, dY As Double

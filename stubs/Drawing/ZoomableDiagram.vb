@@ -1,7 +1,5 @@
 ' Stand-in for the outside drawing library's ZoomableDiagram: shows its DrawingBox filling it, with
 ' scroll bars, and zooms it when the user turns the mouse wheel with Ctrl held.
-Imports System.Windows.Controls
-Imports System.Windows.Input
 
 Namespace Global.AspenTech.EDR.Drawing
 
