@@ -114,16 +114,17 @@ Partial Friend Module DrawExchanger
     ''' length. Fins, end bars and the other crossflow elements have nothing of their own to draw.
     ''' </summary>
     Private Sub sb_DrawLayer(ByRef Drawing As EDRDraw, ByRef Diagram As PlateFinExchangerDiagram, ByRef n As Short, ByRef bSelected As Boolean)
-        Dim m, iStre, iType, iSide, InOut, iFlow As Short
+        Dim m, iElement, iStre, iType, iSide, InOut, iFlow As Short
         Dim A, B, F, FL, FDist, FHead As Single
         Dim passLength, distanceToPassStart As Double
         Dim ReDist, Intermediate As Boolean
         With Diagram
             For m = 0 To .LayerNumberOfElements(n) - 1
+                iElement = .LayerElementType(n, m)
                 iStre = .LayerElementIdentifier(n, m)
                 ReDist = False
                 Intermediate = False
-                Select Case .LayerElementType(n, m)
+                Select Case iElement
                     Case eLayerElement.eInletDistributor, eLayerElement.eInletXFlow
                         InOut = FlowStream.eShellInlet
                         iSide = .InletDistributorPos(iStre)
@@ -138,7 +139,7 @@ Partial Friend Module DrawExchanger
                         B = .OutletDimensionB(iStre)
                     Case eLayerElement.eInRedistributor, eLayerElement.eOutRedistributor
                         InOut = FlowStream.eShellInlet
-                        If .LayerElementType(n, m) = eLayerElement.eOutRedistributor Then InOut = FlowStream.eShellOutlet
+                        If iElement = eLayerElement.eOutRedistributor Then InOut = FlowStream.eShellOutlet
                         iSide = .RedistributorHeaderSide(iStre)
                         iType = .RedistributorType(iStre, iSide)
                         A = .ReDistributorLengthA(iStre)
@@ -146,7 +147,7 @@ Partial Friend Module DrawExchanger
                         ReDist = True
                     Case eLayerElement.eInletIntermediateDistributor, eLayerElement.eOutletIntermediateDistributor
                         InOut = FlowStream.eShellInlet
-                        If .LayerElementType(n, m) = eLayerElement.eOutletIntermediateDistributor Then InOut = FlowStream.eShellOutlet
+                        If iElement = eLayerElement.eOutletIntermediateDistributor Then InOut = FlowStream.eShellOutlet
                         iType = .IntermediateDistributorType(iStre, 0)
                         ' The setter keeps no side: it folds -1 into the sign and 10 into + 10.
                         iSide = Math.Sign(iType)
@@ -167,14 +168,14 @@ Partial Friend Module DrawExchanger
                     ' The crossflow headers measure from the start of the effective length and
                     ' follow CrossflowDirection and the passes.
                     F = .StartOfEffLength
-                    Select Case .LayerElementType(n, m)
+                    Select Case iElement
                         Case eLayerElement.eInletDistributor, eLayerElement.eOutletDistributor, eLayerElement.eInletXFlow, eLayerElement.eOutletXFlow
                             sb_CompactHeader(Drawing, Diagram, iStre, iType, iSide, InOut, fExLength, fExWidth, fExDepth, A, B, F, FL, iFlow, ReDist, Intermediate)
                     End Select
                     Continue For
                 End If
 
-                If .LayerElementType(n, m) = eLayerElement.eInletXFlow Or .LayerElementType(n, m) = eLayerElement.eOutletXFlow Then
+                If iElement = eLayerElement.eInletXFlow Or iElement = eLayerElement.eOutletXFlow Then
                     ' The element spans its crossflow pass, which ends distanceToPassStart from
                     ' end A.
                     GetPassLength(InOut = FlowStream.eShellInlet, iStre, m, n, Diagram, passLength, distanceToPassStart)

@@ -121,9 +121,16 @@ Namespace Global.AspenTech.EDR.Drawing
         End Sub
 
         Public Sub ResetZoom()
+            ZoomTo(1, New Point(0, 0))
+        End Sub
+
+        ''' <summary>
+        ''' Makes factor the current zoom, about centre, and brings the scroll bars to it.
+        ''' </summary>
+        Friend Sub ZoomTo(factor As Double, centre As Point)
             PreviousZoomFactor = CurrentZoomFactor
-            CurrentZoomFactor = 1
-            Zoom(1, New Point(0, 0))
+            CurrentZoomFactor = factor
+            Zoom(factor, centre)
             UpdateHorizontalScrollbarInfo()
             UpdateVerticalScrollbarInfo()
         End Sub

@@ -20,11 +20,7 @@ Namespace Global.AspenTech.EDR.Drawing
             MyBase.OnPreviewMouseWheel(e)
             If (Keyboard.Modifiers And ModifierKeys.Control) = 0 Then Return
             Dim oldZoomFactor = Drawing_Box.CurrentZoomFactor
-            Drawing_Box.PreviousZoomFactor = oldZoomFactor
-            Drawing_Box.CurrentZoomFactor = If(e.Delta > 0, oldZoomFactor * ZoomStep, oldZoomFactor / ZoomStep)
-            Drawing_Box.Zoom(Drawing_Box.CurrentZoomFactor, Drawing_Box.ScreenCenter)
-            Drawing_Box.UpdateHorizontalScrollbarInfo()
-            Drawing_Box.UpdateVerticalScrollbarInfo()
+            Drawing_Box.ZoomTo(If(e.Delta > 0, oldZoomFactor * ZoomStep, oldZoomFactor / ZoomStep), Drawing_Box.ScreenCenter)
             e.Handled = True
             RaiseEvent ZoomChangedEvent(oldZoomFactor, Drawing_Box.CurrentZoomFactor)
         End Sub
