@@ -251,9 +251,9 @@ Partial Friend Module DrawExchanger
             End If
 
             gX1 = X1
-            gX2 = X1 + X2
+            gX2 = X2
             gY1 = Y2
-            gY2 = gY1 - Y1
+            gY2 = Y1
 
             ' These spacings derive from the margin g1. With g1 = 0.6 the arrow gap is 0.03, the
             ' number gap 0.075 and the dimension offset 0.15.
