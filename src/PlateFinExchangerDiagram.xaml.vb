@@ -1024,12 +1024,10 @@ Partial Public Class PlateFinExchangerDiagram
     End Function
 
     ''' <summary>
-    ''' When zoomed, the scroll positions saved in SavedlPos and SavedtPos are put back after the
-    ''' clear. Setting m_InhibitDrawing skips that restore.
+    ''' When zoomed, the scroll positions saved in SavedlPos and SavedtPos are put back over the
+    ''' drawing just made. Setting m_InhibitDrawing skips that restore.
     ''' </summary>
     Private Sub PaintPlateFinExchangerDiagram()
-        Me.Diagram.Cls()
-
         If Not m_InhibitDrawing Then
             If Zoomed Then
                 lPos = SavedlPos
