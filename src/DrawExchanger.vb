@@ -1003,15 +1003,15 @@ Partial Friend Module DrawExchanger
     ''' Draws a nozzle stub on a side header. iPos +1 points to +X and -1 to -X. Nothing is drawn
     ''' for Intermediate.
     ''' </summary>
-    Private Sub sb_CompactNozzle_lr(ByRef Drawing As EDRDraw, ByRef iPos As Short, ByRef X As Object, ByRef Y As Object, ByRef rNozzleDiam As Single, ByRef rNozzleH As Single, ByRef rFlangeDiam As Single, ByRef rFlangeThick As Single, ByRef rHeaderRadius As Single, ByRef Intermediate As Boolean)
+    Private Sub sb_CompactNozzle_lr(ByRef Drawing As EDRDraw, ByRef iPos As Short, ByRef X As Object, ByRef Y As Object, ByVal rNozzleDiam As Single, ByRef rNozzleH As Single, ByRef rFlangeDiam As Single, ByRef rFlangeThick As Single, ByRef rHeaderRadius As Single, ByRef Intermediate As Boolean)
         Dim Shrink As Short
         Dim dist As Single
-        Dim NewPen As Integer
+        Dim iPen As Integer
         Dim NozzleH As Single
         'Create the nozzle pen
         If Not Intermediate Then
-            If Not Drawing.DXF Then NewPen = Drawing.PenCreate(0, 0, iColNozzle)
-            If Not Drawing.DXF Then Drawing.ObjectSelect(NewPen)
+            If Not Drawing.DXF Then iPen = Drawing.PenCreate(0, 0, iColNozzle)
+            If Not Drawing.DXF Then Drawing.ObjectSelect(iPen)
 
             'Correct the input if they are faulty
             Shrink = 0
@@ -1023,7 +1023,7 @@ Partial Friend Module DrawExchanger
             ' end 0.14 from the centre.
             NozzleH = CSng(1.4 * rHeaderRadius)
             ' Capping the diameter at 2 × radius keeps the square root below non-negative.
-            ' rNozzleDiam is ByRef, so a variable passed by the caller is changed too.
+            ' rNozzleDiam is ByVal, so the caller's nozzle diameter is left as it was.
             If rNozzleDiam > 2 * rHeaderRadius Then
                 rNozzleDiam = 2 * rHeaderRadius
                 Shrink = Shrink + 2
@@ -1040,21 +1040,22 @@ Partial Friend Module DrawExchanger
             DrawLine(Drawing, X + iPos * dist, Y - rNozzleDiam / 2, X + iPos * NozzleH, Y - rNozzleDiam / 2)
             DrawLine(Drawing, X + iPos * dist, Y + rNozzleDiam / 2, X + iPos * NozzleH, Y + rNozzleDiam / 2)
 
-            Drawing.ObjectDelete(NewPen)
+            Drawing.ObjectSelect(NewPen)
+            Drawing.ObjectDelete(iPen)
         End If
     End Sub
     ''' <summary>
     ''' Same as sb_CompactNozzle_lr with X and Y exchanged: iPos +1 points to +Y.
     ''' </summary>
-    Private Sub sb_CompactNozzle_ud(ByRef Drawing As EDRDraw, ByRef iPos As Short, ByRef X As Object, ByRef Y As Object, ByRef rNozzleDiam As Single, ByRef rNozzleH As Single, ByRef rFlangeDiam As Single, ByRef rFlangeThick As Single, ByRef rHeaderRadius As Single, ByRef Intermediate As Boolean)
+    Private Sub sb_CompactNozzle_ud(ByRef Drawing As EDRDraw, ByRef iPos As Short, ByRef X As Object, ByRef Y As Object, ByVal rNozzleDiam As Single, ByRef rNozzleH As Single, ByRef rFlangeDiam As Single, ByRef rFlangeThick As Single, ByRef rHeaderRadius As Single, ByRef Intermediate As Boolean)
         Dim Shrink As Short
         Dim dist As Single
-        Dim NewPen As Integer
+        Dim iPen As Integer
         Dim NozzleH As Single
         'Create the nozzle pen
         If Not Intermediate Then
-            If Not Drawing.DXF Then NewPen = Drawing.PenCreate(0, 0, iColNozzle)
-            If Not Drawing.DXF Then Drawing.ObjectSelect(NewPen)
+            If Not Drawing.DXF Then iPen = Drawing.PenCreate(0, 0, iColNozzle)
+            If Not Drawing.DXF Then Drawing.ObjectSelect(iPen)
 
             'Correct the input if they are faulty
             Shrink = 0
@@ -1078,7 +1079,8 @@ Partial Friend Module DrawExchanger
             DrawLine(Drawing, X - rNozzleDiam / 2, Y + iPos * dist, X - rNozzleDiam / 2, Y + iPos * NozzleH)
             DrawLine(Drawing, X + rNozzleDiam / 2, Y + iPos * dist, X + rNozzleDiam / 2, Y + iPos * NozzleH)
 
-            Drawing.ObjectDelete(NewPen)
+            Drawing.ObjectSelect(NewPen)
+            Drawing.ObjectDelete(iPen)
         End If
     End Sub
 
