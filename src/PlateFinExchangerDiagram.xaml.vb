@@ -270,23 +270,23 @@ Partial Public Class PlateFinExchangerDiagram
     ''' <summary>
     ''' As the Default property, it makes control(i) read and write the flow direction of stream i.
     ''' </summary>
-    Default Public Property FlowDirection(ByVal Str_Renamed As Short) As Short
+    Default Public Property FlowDirection(ByVal iStream As Short) As Short
         Get
-            FlowDirection = m_Flow(Str_Renamed)
+            FlowDirection = m_Flow(iStream)
         End Get
         Set(ByVal Value As Short)
-            m_Flow(Str_Renamed) = Value
+            m_Flow(iStream) = Value
         End Set
     End Property
 
 #Region "PlateFinExchangerDiagram.FinData"
 #Region "PlateFinExchangerDiagram.Common"
-    Public Property FinNumber(ByVal Str_Renamed As Short, ByVal iFin As Short) As Short
+    Public Property FinNumber(ByVal iStream As Short, ByVal iFin As Short) As Short
         Get
-            FinNumber = m_FinNumber(Str_Renamed, iFin)
+            FinNumber = m_FinNumber(iStream, iFin)
         End Get
         Set(ByVal Value As Short)
-            m_FinNumber(Str_Renamed, iFin) = Value
+            m_FinNumber(iStream, iFin) = Value
         End Set
     End Property
 
@@ -299,32 +299,32 @@ Partial Public Class PlateFinExchangerDiagram
         End Set
     End Property
 
-    Public Property Layers(ByVal Str_Renamed As Short) As Integer
+    Public Property Layers(ByVal iStream As Short) As Integer
         Get
-            Layers = m_Layers(Str_Renamed)
+            Layers = m_Layers(iStream)
         End Get
         Set(ByVal Value As Integer)
-            m_Layers(Str_Renamed) = Value
+            m_Layers(iStream) = Value
         End Set
     End Property
 #End Region
 
 #Region "PlateFinExchangerDiagram.Rotary"
-    Public Property LengthToFin(ByVal Str_Renamed As Short) As Single
+    Public Property LengthToFin(ByVal iStream As Short) As Single
         Get
-            LengthToFin = m_LengthToFin(Str_Renamed)
+            LengthToFin = m_LengthToFin(iStream)
         End Get
         Set(ByVal Value As Single)
-            m_LengthToFin(Str_Renamed) = Value
+            m_LengthToFin(iStream) = Value
         End Set
     End Property
 
-    Public Property LengthOfFin(ByVal Str_Renamed As Short) As Single
+    Public Property LengthOfFin(ByVal iStream As Short) As Single
         Get
-            LengthOfFin = m_LengthOfFin(Str_Renamed)
+            LengthOfFin = m_LengthOfFin(iStream)
         End Get
         Set(ByVal Value As Single)
-            m_LengthOfFin(Str_Renamed) = Value
+            m_LengthOfFin(iStream) = Value
         End Set
     End Property
 
@@ -338,101 +338,101 @@ Partial Public Class PlateFinExchangerDiagram
     ''' The getter ignores DistPos and returns the encoded value. Read the side back through
     ''' InletDistributorPos.
     ''' </summary>
-    Public Property InletDistributorType(ByVal Str_Renamed As Short, ByVal DistPos As Short) As Short
+    Public Property InletDistributorType(ByVal iStream As Short, ByVal DistPos As Short) As Short
         Get
-            InletDistributorType = m_DistributorType(1, Str_Renamed)
+            InletDistributorType = m_DistributorType(1, iStream)
         End Get
         Set(ByVal Value As Short)
-            m_DistributorType(1, Str_Renamed) = Value
-            m_DistributorSide(1, Str_Renamed) = DistPos
+            m_DistributorType(1, iStream) = Value
+            m_DistributorSide(1, iStream) = DistPos
             ' The side is folded into the stored type. With Value 3: a DistPos of -1 stores -3, a
             ' DistPos of 10 stores 13, and any other DistPos stores 3. Value 13 with any other
             ' DistPos also stores 3. Every set starts again from Value, so repeated sets don't
             ' stack the offset.
             If DistPos = -1 Then
-                m_DistributorType(1, Str_Renamed) = -m_DistributorType(1, Str_Renamed)
+                m_DistributorType(1, iStream) = -m_DistributorType(1, iStream)
             ElseIf DistPos = 10 Then
-                m_DistributorType(1, Str_Renamed) = m_DistributorType(1, Str_Renamed) + 10
+                m_DistributorType(1, iStream) = m_DistributorType(1, iStream) + 10
             Else
                 ' Any other side removes both encodings. It strips a negative sign and one +10
                 ' offset, so for example -13 becomes 3.
-                m_DistributorType(1, Str_Renamed) = Math.Abs(m_DistributorType(1, Str_Renamed))
-                If m_DistributorType(1, Str_Renamed) > 10 Then
-                    m_DistributorType(1, Str_Renamed) = m_DistributorType(1, Str_Renamed) - 10
+                m_DistributorType(1, iStream) = Math.Abs(m_DistributorType(1, iStream))
+                If m_DistributorType(1, iStream) > 10 Then
+                    m_DistributorType(1, iStream) = m_DistributorType(1, iStream) - 10
                 End If
             End If
         End Set
     End Property
 
-    Public Property InletDimensionA(ByVal Str_Renamed As Short) As Single
+    Public Property InletDimensionA(ByVal iStream As Short) As Single
         Get
-            InletDimensionA = m_DimA(1, Str_Renamed)
+            InletDimensionA = m_DimA(1, iStream)
         End Get
         Set(ByVal Value As Single)
-            m_DimA(1, Str_Renamed) = Value
+            m_DimA(1, iStream) = Value
         End Set
     End Property
 
-    Public Property InletDimensionB(ByVal Str_Renamed As Short) As Single
+    Public Property InletDimensionB(ByVal iStream As Short) As Single
         Get
-            InletDimensionB = m_DimB(1, Str_Renamed)
+            InletDimensionB = m_DimB(1, iStream)
         End Get
         Set(ByVal Value As Single)
-            m_DimB(1, Str_Renamed) = Value
+            m_DimB(1, iStream) = Value
         End Set
     End Property
 
-    Public Property InletNozzleDiameter(ByVal Str_Renamed As Short) As Single
+    Public Property InletNozzleDiameter(ByVal iStream As Short) As Single
         Get
-            InletNozzleDiameter = m_NozzleDiam(1, Str_Renamed)
+            InletNozzleDiameter = m_NozzleDiam(1, iStream)
         End Get
         Set(ByVal Value As Single)
-            m_NozzleDiam(1, Str_Renamed) = Value
+            m_NozzleDiam(1, iStream) = Value
         End Set
     End Property
 
-    Public Property OutletDimensionA(ByVal Str_Renamed As Short) As Single
+    Public Property OutletDimensionA(ByVal iStream As Short) As Single
         Get
-            OutletDimensionA = m_DimA(2, Str_Renamed)
+            OutletDimensionA = m_DimA(2, iStream)
         End Get
         Set(ByVal Value As Single)
-            m_DimA(2, Str_Renamed) = Value
+            m_DimA(2, iStream) = Value
         End Set
     End Property
 
-    Public Property OutletDimensionB(ByVal Str_Renamed As Short) As Single
+    Public Property OutletDimensionB(ByVal iStream As Short) As Single
         Get
-            OutletDimensionB = m_DimB(2, Str_Renamed)
+            OutletDimensionB = m_DimB(2, iStream)
         End Get
         Set(ByVal Value As Single)
-            m_DimB(2, Str_Renamed) = Value
+            m_DimB(2, iStream) = Value
         End Set
     End Property
 
-    Public Property OutletNozzleDiameter(ByVal Str_Renamed As Short) As Single
+    Public Property OutletNozzleDiameter(ByVal iStream As Short) As Single
         Get
-            OutletNozzleDiameter = m_NozzleDiam(2, Str_Renamed)
+            OutletNozzleDiameter = m_NozzleDiam(2, iStream)
         End Get
         Set(ByVal Value As Single)
-            m_NozzleDiam(2, Str_Renamed) = Value
+            m_NozzleDiam(2, iStream) = Value
         End Set
     End Property
 
-    Public Property InletTemperature(ByVal Str_Renamed As Short) As Single
+    Public Property InletTemperature(ByVal iStream As Short) As Single
         Get
-            InletTemperature = m_InletTemperature(Str_Renamed)
+            InletTemperature = m_InletTemperature(iStream)
         End Get
         Set(ByVal Value As Single)
-            m_InletTemperature(Str_Renamed) = Value
+            m_InletTemperature(iStream) = Value
         End Set
     End Property
 
-    Public Property OutletTemperature(ByVal Str_Renamed As Short) As Single
+    Public Property OutletTemperature(ByVal iStream As Short) As Single
         Get
-            OutletTemperature = m_OutletTemperature(Str_Renamed)
+            OutletTemperature = m_OutletTemperature(iStream)
         End Get
         Set(ByVal Value As Single)
-            m_OutletTemperature(Str_Renamed) = Value
+            m_OutletTemperature(iStream) = Value
         End Set
     End Property
 
@@ -501,21 +501,21 @@ Partial Public Class PlateFinExchangerDiagram
     ''' <summary>
     ''' This uses the same side encoding as InletDistributorType, applied to row 2.
     ''' </summary>
-    Property OutletDistributorType(ByVal Str_Renamed As Short, ByVal DistPos As Short) As Short
+    Property OutletDistributorType(ByVal iStream As Short, ByVal DistPos As Short) As Short
         Get
-            OutletDistributorType = m_DistributorType(2, Str_Renamed)
+            OutletDistributorType = m_DistributorType(2, iStream)
         End Get
         Set(ByVal Value As Short)
-            m_DistributorType(2, Str_Renamed) = Value
-            m_DistributorSide(2, Str_Renamed) = DistPos
+            m_DistributorType(2, iStream) = Value
+            m_DistributorSide(2, iStream) = DistPos
             If DistPos = -1 Then
-                m_DistributorType(2, Str_Renamed) = -m_DistributorType(2, Str_Renamed)
+                m_DistributorType(2, iStream) = -m_DistributorType(2, iStream)
             ElseIf DistPos = 10 Then
-                m_DistributorType(2, Str_Renamed) = m_DistributorType(2, Str_Renamed) + 10
+                m_DistributorType(2, iStream) = m_DistributorType(2, iStream) + 10
             Else
-                m_DistributorType(2, Str_Renamed) = Math.Abs(m_DistributorType(2, Str_Renamed))
-                If m_DistributorType(2, Str_Renamed) > 10 Then
-                    m_DistributorType(2, Str_Renamed) = m_DistributorType(2, Str_Renamed) - 10
+                m_DistributorType(2, iStream) = Math.Abs(m_DistributorType(2, iStream))
+                If m_DistributorType(2, iStream) > 10 Then
+                    m_DistributorType(2, iStream) = m_DistributorType(2, iStream) - 10
                 End If
             End If
         End Set
@@ -530,21 +530,21 @@ Partial Public Class PlateFinExchangerDiagram
         End Set
     End Property
 
-    Public Property LengthOfMainFin(ByVal Str_Renamed As Short, ByVal iFin As Short) As Single
+    Public Property LengthOfMainFin(ByVal iStream As Short, ByVal iFin As Short) As Single
         Get
-            LengthOfMainFin = m_LengthOfMainFin(Str_Renamed, iFin)
+            LengthOfMainFin = m_LengthOfMainFin(iStream, iFin)
         End Get
         Set(ByVal Value As Single)
-            m_LengthOfMainFin(Str_Renamed, iFin) = Value
+            m_LengthOfMainFin(iStream, iFin) = Value
         End Set
     End Property
 
-    Public Property SameLayerAs(ByVal Str_Renamed As Short) As Short
+    Public Property SameLayerAs(ByVal iStream As Short) As Short
         Get
-            SameLayerAs = m_SameLayerAs(Str_Renamed)
+            SameLayerAs = m_SameLayerAs(iStream)
         End Get
         Set(ByVal Value As Short)
-            m_SameLayerAs(Str_Renamed) = Value
+            m_SameLayerAs(iStream) = Value
         End Set
     End Property
 
@@ -558,39 +558,39 @@ Partial Public Class PlateFinExchangerDiagram
     End Property
 
 
-    Public Property RedistributorAxialLength(ByVal Str_Renamed As Short) As Single
+    Public Property RedistributorAxialLength(ByVal iStream As Short) As Single
         Get
-            RedistributorAxialLength = m_RedistributorAxialLength(Str_Renamed)
+            RedistributorAxialLength = m_RedistributorAxialLength(iStream)
         End Get
         Set(ByVal Value As Single)
-            m_RedistributorAxialLength(Str_Renamed) = Value
+            m_RedistributorAxialLength(iStream) = Value
         End Set
     End Property
 
-    Public Property RedistributorType(ByVal Str_Renamed As Short, ByVal DistPos As Short) As Short
+    Public Property RedistributorType(ByVal iStream As Short, ByVal DistPos As Short) As Short
         Get
-            RedistributorType = m_RedistributorType(Str_Renamed)
+            RedistributorType = m_RedistributorType(iStream)
         End Get
         Set(ByVal Value As Short)
-            m_RedistributorType(Str_Renamed) = Value
-            m_RedistributorHeaderSide(Str_Renamed) = DistPos
+            m_RedistributorType(iStream) = Value
+            m_RedistributorHeaderSide(iStream) = DistPos
             ' Unlike the inlet and outlet setters, -1 always yields a negative value, even when
             ' Value is already negative. Any other DistPos stores Value as given, without
             ' normalizing it.
             If DistPos = -1 Then
-                m_RedistributorType(Str_Renamed) = -Math.Abs(m_RedistributorType(Str_Renamed))
+                m_RedistributorType(iStream) = -Math.Abs(m_RedistributorType(iStream))
             ElseIf DistPos = 10 Then
-                m_RedistributorType(Str_Renamed) = m_RedistributorType(Str_Renamed) + 10
+                m_RedistributorType(iStream) = m_RedistributorType(iStream) + 10
             End If
         End Set
     End Property
 
-    Public Property RedistributorHeaderSide(ByVal Str_Renamed As Short) As Short
+    Public Property RedistributorHeaderSide(ByVal iStream As Short) As Short
         Get
-            RedistributorHeaderSide = m_RedistributorHeaderSide(Str_Renamed)
+            RedistributorHeaderSide = m_RedistributorHeaderSide(iStream)
         End Get
         Set(ByVal Value As Short)
-            m_RedistributorHeaderSide(Str_Renamed) = Value
+            m_RedistributorHeaderSide(iStream) = Value
         End Set
     End Property
 
@@ -631,60 +631,60 @@ Partial Public Class PlateFinExchangerDiagram
         End Set
     End Property
 
-    Public Property CrossflowDirection(ByVal Str_Renamed As Short) As Short
+    Public Property CrossflowDirection(ByVal iStream As Short) As Short
         Get
-            CrossflowDirection = m_Crossflow(Str_Renamed)
+            CrossflowDirection = m_Crossflow(iStream)
         End Get
         Set(ByVal Value As Short)
-            m_Crossflow(Str_Renamed) = Value
+            m_Crossflow(iStream) = Value
         End Set
     End Property
 
 
-    Public Property InletPassNumber(ByVal Str_Renamed As Short) As Short
+    Public Property InletPassNumber(ByVal iStream As Short) As Short
         Get
-            InletPassNumber = m_InletPass(Str_Renamed)
+            InletPassNumber = m_InletPass(iStream)
         End Get
         Set(ByVal Value As Short)
-            m_InletPass(Str_Renamed) = Value
+            m_InletPass(iStream) = Value
         End Set
     End Property
 
-    Public Property OutletPassNumber(ByVal Str_Renamed As Short) As Short
+    Public Property OutletPassNumber(ByVal iStream As Short) As Short
         Get
-            OutletPassNumber = m_OutletPass(Str_Renamed)
+            OutletPassNumber = m_OutletPass(iStream)
         End Get
         Set(ByVal Value As Short)
-            m_OutletPass(Str_Renamed) = Value
+            m_OutletPass(iStream) = Value
         End Set
     End Property
-    Public Property SecondFinPass(ByVal Str_Renamed As Short) As Short
+    Public Property SecondFinPass(ByVal iStream As Short) As Short
         Get
-            SecondFinPass = m_SecondFinPass(Str_Renamed)
+            SecondFinPass = m_SecondFinPass(iStream)
         End Get
         Set(ByVal Value As Short)
-            m_SecondFinPass(Str_Renamed) = Value
+            m_SecondFinPass(iStream) = Value
         End Set
     End Property
 
-    Public ReadOnly Property InletDistributorPos(ByVal Str_Renamed As Short) As Short
+    Public ReadOnly Property InletDistributorPos(ByVal iStream As Short) As Short
         Get
-            InletDistributorPos = m_DistributorSide(1, Str_Renamed)
+            InletDistributorPos = m_DistributorSide(1, iStream)
         End Get
     End Property
 
-    Public ReadOnly Property OutletDistributorPos(ByVal Str_Renamed As Short) As Short
+    Public ReadOnly Property OutletDistributorPos(ByVal iStream As Short) As Short
         Get
-            OutletDistributorPos = m_DistributorSide(2, Str_Renamed)
+            OutletDistributorPos = m_DistributorSide(2, iStream)
         End Get
     End Property
 
-    Public Property RedistributorAbovePoint(ByVal Str_Renamed As Short) As Boolean
+    Public Property RedistributorAbovePoint(ByVal iStream As Short) As Boolean
         Get
-            RedistributorAbovePoint = m_RedistributorAbovePoint(Str_Renamed)
+            RedistributorAbovePoint = m_RedistributorAbovePoint(iStream)
         End Get
         Set(ByVal Value As Boolean)
-            m_RedistributorAbovePoint(Str_Renamed) = Value
+            m_RedistributorAbovePoint(iStream) = Value
         End Set
     End Property
 
@@ -804,42 +804,42 @@ Partial Public Class PlateFinExchangerDiagram
 
 #Region "PlateFinExchangerDiagram.Redistributor"
 
-    Public Property ReDistributorLengthA(ByVal Str_Renamed As Short) As Single
+    Public Property ReDistributorLengthA(ByVal iStream As Short) As Single
         Get
-            ReDistributorLengthA = m_ReDistributorLengthA(Str_Renamed)
+            ReDistributorLengthA = m_ReDistributorLengthA(iStream)
         End Get
         Set(ByVal Value As Single)
-            m_ReDistributorLengthA(Str_Renamed) = Value
+            m_ReDistributorLengthA(iStream) = Value
         End Set
     End Property
 
-    Public Property ReDistributorLengthB(ByVal Str_Renamed As Short) As Single
+    Public Property ReDistributorLengthB(ByVal iStream As Short) As Single
         Get
-            ReDistributorLengthB = m_ReDistributorLengthB(Str_Renamed)
+            ReDistributorLengthB = m_ReDistributorLengthB(iStream)
         End Get
         Set(ByVal Value As Single)
-            m_ReDistributorLengthB(Str_Renamed) = Value
+            m_ReDistributorLengthB(iStream) = Value
         End Set
     End Property
 #End Region
 
 #Region "PlateFinExchangerDiagram.Intermediate"
 
-    Public Property IntermediateDistributorLengthA(ByVal Str_Renamed As Short) As Single
+    Public Property IntermediateDistributorLengthA(ByVal iStream As Short) As Single
         Get
-            IntermediateDistributorLengthA = m_IntermediateDistributorLengthA(Str_Renamed)
+            IntermediateDistributorLengthA = m_IntermediateDistributorLengthA(iStream)
         End Get
         Set(ByVal Value As Single)
-            m_IntermediateDistributorLengthA(Str_Renamed) = Value
+            m_IntermediateDistributorLengthA(iStream) = Value
         End Set
     End Property
 
-    Public Property IntermediateDistributorLengthB(ByVal Str_Renamed As Short) As Single
+    Public Property IntermediateDistributorLengthB(ByVal iStream As Short) As Single
         Get
-            IntermediateDistributorLengthB = m_IntermediateDistributorLengthB(Str_Renamed)
+            IntermediateDistributorLengthB = m_IntermediateDistributorLengthB(iStream)
         End Get
         Set(ByVal Value As Single)
-            m_IntermediateDistributorLengthB(Str_Renamed) = Value
+            m_IntermediateDistributorLengthB(iStream) = Value
         End Set
     End Property
 
@@ -847,16 +847,16 @@ Partial Public Class PlateFinExchangerDiagram
     ''' DistPos only changes the sign or offset of the stored type and is not kept. The getter
     ''' ignores it.
     ''' </summary>
-    Public Property IntermediateDistributorType(ByVal Str_Renamed As Short, ByVal DistPos As Short) As Short
+    Public Property IntermediateDistributorType(ByVal iStream As Short, ByVal DistPos As Short) As Short
         Get
-            IntermediateDistributorType = m_IntermediateDistributorType(Str_Renamed)
+            IntermediateDistributorType = m_IntermediateDistributorType(iStream)
         End Get
         Set(ByVal Value As Short)
-            m_IntermediateDistributorType(Str_Renamed) = Value
+            m_IntermediateDistributorType(iStream) = Value
             If DistPos = -1 Then
-                m_IntermediateDistributorType(Str_Renamed) = -Math.Abs(m_IntermediateDistributorType(Str_Renamed))
+                m_IntermediateDistributorType(iStream) = -Math.Abs(m_IntermediateDistributorType(iStream))
             ElseIf DistPos = 10 Then
-                m_IntermediateDistributorType(Str_Renamed) = m_IntermediateDistributorType(Str_Renamed) + 10
+                m_IntermediateDistributorType(iStream) = m_IntermediateDistributorType(iStream) + 10
             End If
         End Set
     End Property
