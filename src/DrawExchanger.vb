@@ -36,8 +36,7 @@ Partial Friend Module DrawExchanger
     Private Const DXF_dimension_layer As Short = 8
 
     ''' <summary>
-    ''' CheckDimensions compares element types against the literal values 13, 14 and 15 of this
-    ''' enumeration.
+    ''' The element types that LayerElementType holds.
     ''' </summary>
     Private Enum eLayerElement
         eInletDistributor = 1
@@ -90,8 +89,7 @@ Partial Friend Module DrawExchanger
     Private AnyFont As Integer
 
     ''' <summary>
-    ''' These are the Windows GDI text-align flag values. The code also passes 6 (centre), 2 (right)
-    ''' and 8 (bottom) as literals.
+    ''' These are the Windows GDI text-align flag values.
     ''' </summary>
     Private Const TA_RIGHT As Short = 2
     Private Const TA_LEFT As Short = 0
@@ -286,11 +284,11 @@ Partial Friend Module DrawExchanger
                 'draw sketch for other end at the side
                 DrawLine(Drawing, fExWidth / 2 + fAddForNumber, 0, CSng(fExWidth / 2 + fAddForNumber + (X2 / 2.7 - X2 / 4)), 0)
                 Drawing.ObjectSelect(hfont40)
-                WriteTextAlign(Drawing, 0, TA_BASELINE, CSng(fExWidth / 2 + fAddForNumber + fAddToWidth), 0, CSng(fExWidth / 2 + fAddForNumber + fAddToWidth), 0, "End A")
+                WriteTextAlign(Drawing, TA_LEFT, TA_BASELINE, CSng(fExWidth / 2 + fAddForNumber + fAddToWidth), 0, CSng(fExWidth / 2 + fAddForNumber + fAddToWidth), 0, "End A")
             Else
                 DrawLine(Drawing, X2 / 4, 0, X2 / 2.7, 0)
                 Drawing.ObjectSelect(hfont40)
-                WriteTextAlign(Drawing, 0, TA_BASELINE, X2 / 4, 0, X2 / 4, 0, "End A")
+                WriteTextAlign(Drawing, TA_LEFT, TA_BASELINE, X2 / 4, 0, X2 / 4, 0, "End A")
             End If
 
             ' Layer 0 draws everything in full colour. Any other layer first draws the whole
@@ -403,8 +401,8 @@ Partial Friend Module DrawExchanger
         ' WhichHotDist is 0 where a plain distributor takes the stream in at this end (inlet with
         ' iFlow 1, or outlet with iFlow -1), and 1 otherwise. It decides on which side of F the
         ' header is drawn.
-        If (InOut = 1) And (iFlow = 1) And (ReDist = False) Then WhichHotDist = 0
-        If (InOut = 2) And (iFlow = -1) And (ReDist = False) Then WhichHotDist = 0
+        If (InOut = FlowStream.eShellInlet) And (iFlow = 1) And (ReDist = False) Then WhichHotDist = 0
+        If (InOut = FlowStream.eShellOutlet) And (iFlow = -1) And (ReDist = False) Then WhichHotDist = 0
         ' jScan reverses the side of F for a redistributor in forward flow.
         If (ReDist = True) And (iFlow = 1) Then
             jScan = -1
@@ -414,7 +412,7 @@ Partial Friend Module DrawExchanger
 
         Select Case iDistributorType
             Case -1, 1, 11
-                If (iFlow = 1 And InOut = 1) Or (iFlow = -1 And InOut = 2) Then
+                If (iFlow = 1 And InOut = FlowStream.eShellInlet) Or (iFlow = -1 And InOut = FlowStream.eShellOutlet) Then
                     Y2 = F
                     Y1 = Y2 - A
                 Else
@@ -427,7 +425,7 @@ Partial Friend Module DrawExchanger
                 DrawBox(Drawing, -fExWidth / 2, Y2, fExWidth / 2, Y1)
             Case -2, 2, 12
                 For SPlace = lSign To lSignOther Step 2
-                    If (iFlow = 1 And InOut = 1) Or (iFlow = -1 And InOut = 2) Then
+                    If (iFlow = 1 And InOut = FlowStream.eShellInlet) Or (iFlow = -1 And InOut = FlowStream.eShellOutlet) Then
                         Y2 = F
                         Y1 = Y2 - A
                     Else
@@ -458,7 +456,7 @@ Partial Friend Module DrawExchanger
                     End If
                 Next SPlace
             Case -3, 3, 13
-                If (iFlow = 1 And InOut = 1) Or (iFlow = -1 And InOut = 2) Then
+                If (iFlow = 1 And InOut = FlowStream.eShellInlet) Or (iFlow = -1 And InOut = FlowStream.eShellOutlet) Then
                     Y1 = F
                     Y2 = Y1 - A
                 Else
@@ -570,8 +568,8 @@ Partial Friend Module DrawExchanger
                 DrawBox(Drawing, -fExWidth / 2, Y1, fExWidth / 2, Y3)
                 Drawing.ObjectSelect(hfont40)
                 SPlace = SetTextColor(Drawing, iColorOfHotDist)
-                ' The label is centred in the redistributor box (HAlign 6) in the stream's colour.
-                WriteTextAlign(Drawing, 6, TA_BASELINE, 0, (Y1 + Y3) / 2, 0, (Y1 + Y3) / 2, "redist.")
+                ' The label is centred in the redistributor box (TA_CENTER) in the stream's colour.
+                WriteTextAlign(Drawing, TA_CENTER, TA_BASELINE, 0, (Y1 + Y3) / 2, 0, (Y1 + Y3) / 2, "redist.")
             Case Else
                 If Not (F < 0.01 Or Math.Abs(F + FL - fExLength) < 0.01) Then
                     XLeft = -fExWidth / 2
@@ -622,8 +620,8 @@ Partial Friend Module DrawExchanger
                 If iDistributorType > 0 And iDistributorType < 10 Then lSign = 1
                 If iDistributorType < 0 Then lSignOther = -1
                 WhichHotDist = 1
-                If InOut = 1 And iFlow = 1 And ReDist = False Then WhichHotDist = 0
-                If InOut = 2 And iFlow = -1 And ReDist = False Then WhichHotDist = 0
+                If InOut = FlowStream.eShellInlet And iFlow = 1 And ReDist = False Then WhichHotDist = 0
+                If InOut = FlowStream.eShellOutlet And iFlow = -1 And ReDist = False Then WhichHotDist = 0
                 WhichHotDist = 0
                 If ReDist = True And iFlow = 1 Then
                     jScan = -1
@@ -699,20 +697,20 @@ Partial Friend Module DrawExchanger
                         ' lSpacing acts as a Boolean in the bitwise And/Or here, since -1 has all
                         ' bits set. And binds tighter than Or, so each And pairs with the term
                         ' just before it.
-                        If (.CrossflowDirection(iStre) = 1 And InOut = 1) Or (.CrossflowDirection(iStre) = 3 And InOut = 2) And lSpacing Or (.CrossflowDirection(iStre) = 1 And InOut = 2) And Not lSpacing Then
+                        If (.CrossflowDirection(iStre) = CrossflowDirection.eUpDown And InOut = FlowStream.eShellInlet) Or (.CrossflowDirection(iStre) = CrossflowDirection.eDownUp And InOut = FlowStream.eShellOutlet) And lSpacing Or (.CrossflowDirection(iStre) = CrossflowDirection.eUpDown And InOut = FlowStream.eShellOutlet) And Not lSpacing Then
                             DrawSemiCircle(Drawing, XPos, YPos, Radius, 0)
-                            If InOut = 1 Then SPlace = -1 Else SPlace = 1
+                            If InOut = FlowStream.eShellInlet Then SPlace = -1 Else SPlace = 1
                             sb_arrow_lr(Drawing, XPos + (fAddToWidth + fAddForArrow) + 0.5 * Radius, YPos, SPlace, iStre, False, ReDist, Intermediate)
-                        ElseIf (.CrossflowDirection(iStre) = 3 And InOut = 1) Or (.CrossflowDirection(iStre) = 1 And InOut = 2) And lSpacing Or (.CrossflowDirection(iStre) = 3 And InOut = 2) And Not lSpacing Then
+                        ElseIf (.CrossflowDirection(iStre) = CrossflowDirection.eDownUp And InOut = FlowStream.eShellInlet) Or (.CrossflowDirection(iStre) = CrossflowDirection.eUpDown And InOut = FlowStream.eShellOutlet) And lSpacing Or (.CrossflowDirection(iStre) = CrossflowDirection.eDownUp And InOut = FlowStream.eShellOutlet) And Not lSpacing Then
                             DrawSemiCircle(Drawing, -XPos, YPos, Radius, 2)
-                            If InOut = 1 Then SPlace = 1 Else SPlace = -1
+                            If InOut = FlowStream.eShellInlet Then SPlace = 1 Else SPlace = -1
                             sb_arrow_lr(Drawing, -XPos - (fAddToWidth + fAddForArrow) - 0.5 * Radius, YPos, SPlace, iStre, False, ReDist, Intermediate)
                         End If
                     End If
                 Else
                     Select Case iDistributorType
                         Case -1, 1, 11
-                            If (iFlow = 1 And InOut = 1) Or (iFlow = -1 And InOut = 2) Then
+                            If (iFlow = 1 And InOut = FlowStream.eShellInlet) Or (iFlow = -1 And InOut = FlowStream.eShellOutlet) Then
                                 YPos = fStartExLength
                             Else
                                 YPos = fStartExLength + fExLength
@@ -773,7 +771,7 @@ Partial Friend Module DrawExchanger
                                 ' and SPlace -1 and +1 mirror them.
                                 XPos = (-.EffectiveWidth + B) / 2
                                 XPos = Math.Abs(XPos)
-                                If (iFlow = 1 And InOut = 1) Or (iFlow = -1 And InOut = 2) Then
+                                If (iFlow = 1 And InOut = FlowStream.eShellInlet) Or (iFlow = -1 And InOut = FlowStream.eShellOutlet) Then
                                     YPos = fStartExLength
                                 Else
                                     YPos = fStartExLength + fExLength
@@ -810,7 +808,7 @@ Partial Friend Module DrawExchanger
 
                         Case -3, 3, 13
                             XPos = 0
-                            If (iFlow = 1 And InOut = 1) Or (iFlow = -1 And InOut = 2) Then
+                            If (iFlow = 1 And InOut = FlowStream.eShellInlet) Or (iFlow = -1 And InOut = FlowStream.eShellOutlet) Then
                                 YPos = fStartExLength
                             Else
                                 YPos = fStartExLength + fExLength
@@ -969,7 +967,7 @@ Partial Friend Module DrawExchanger
                                     ' from the edge.
                                     If B < 0.001 Then XPos = 0
                                     XPos = Math.Abs(XPos)
-                                    If (iFlow = 1 And InOut = 1) Or (iFlow = -1 And InOut = 2) Then
+                                    If (iFlow = 1 And InOut = FlowStream.eShellInlet) Or (iFlow = -1 And InOut = FlowStream.eShellOutlet) Then
                                         YPos = fStartExLength
                                     Else
                                         YPos = fStartExLength + fExLength
@@ -1152,7 +1150,7 @@ Partial Friend Module DrawExchanger
         ' Labels go to the left of arrows at negative x (right-aligned) and to the right of all
         ' others. Str puts a leading space before non-negative numbers.
         If x < 0 Then
-            WriteTextAlign(Drawing, 2, TA_BASELINE, x - xlen, ystr + xlen / 2, x - xlen, ystr - xlen / 2, Str(CShort(n)))
+            WriteTextAlign(Drawing, TA_RIGHT, TA_BASELINE, x - xlen, ystr + xlen / 2, x - xlen, ystr - xlen / 2, Str(CShort(n)))
             ' NumGrid is incremented before storing, so index 0 stays unused and at most 80 labels
             ' fit between resets.
             NumGrid = NumGrid + 1
@@ -1161,7 +1159,7 @@ Partial Friend Module DrawExchanger
             nGrid(NumGrid) = n
 
         Else
-            WriteTextAlign(Drawing, 0, TA_BASELINE, x + xlen, ystr + xlen / 2, x + xlen, ystr - xlen / 2, Str(CShort(n)))
+            WriteTextAlign(Drawing, TA_LEFT, TA_BASELINE, x + xlen, ystr + xlen / 2, x + xlen, ystr - xlen / 2, Str(CShort(n)))
             NumGrid = NumGrid + 1
             xGrid(NumGrid) = x
             yGrid(NumGrid) = ystr
@@ -1216,15 +1214,15 @@ Partial Friend Module DrawExchanger
         SetTextColor(Drawing, iColText)
 
         ' Labels go below arrows at negative ystr (TA_BOTTOM) and above all others, xlen from the
-        ' arrow base, centred (6).
+        ' arrow base, centred (TA_CENTER).
         If ystr < 0 Then
-            WriteTextAlign(Drawing, 6, TA_BOTTOM, xStr, ystr - xlen, X, ystr - xlen, Str(CShort(n)))
+            WriteTextAlign(Drawing, TA_CENTER, TA_BOTTOM, xStr, ystr - xlen, X, ystr - xlen, Str(CShort(n)))
             NumGrid = NumGrid + 1
             xGrid(NumGrid) = xStr
             yGrid(NumGrid) = ystr
             nGrid(NumGrid) = n
         Else
-            WriteTextAlign(Drawing, 6, TA_TOP, xStr, ystr + xlen, X, ystr + xlen, Str(CShort(n)))
+            WriteTextAlign(Drawing, TA_CENTER, TA_TOP, xStr, ystr + xlen, X, ystr + xlen, Str(CShort(n)))
             NumGrid = NumGrid + 1
             xGrid(NumGrid) = xStr
             yGrid(NumGrid) = ystr
@@ -1257,7 +1255,7 @@ Partial Friend Module DrawExchanger
             Drawing.ObjectSelect(hfont30)
             ' The title sits at the left edge, half a dimension offset above the bottom of the
             ' window.
-            WriteTextAlign(Drawing, 0, 6, X1, Y2 + fAddForDimension / 2, X1, Y2 + fAddForDimension / 2 - XX, "Job Title: " & .Title)
+            WriteTextAlign(Drawing, TA_LEFT, TA_CENTER, X1, Y2 + fAddForDimension / 2, X1, Y2 + fAddForDimension / 2 - XX, "Job Title: " & .Title)
 
             ' Inch values divide millimetres by 25.4, so a 0.5 m width reads 19.7 in.
             ' DrawDimensionLine picks the label format from OutputUnits = 2, so the conversion
@@ -1288,7 +1286,7 @@ Partial Friend Module DrawExchanger
                 End If
 
                 ' The length dimension runs along the right margin at X2 - fAddForDimension.
-                If .OutputUnits = 2 Then
+                If .OutputUnits = eUnitOfMeasurement.eInch Then
                     DrawDimensionLine(Drawing, Diagram, X2 - fAddForDimension, fStartExLength, X2 - fAddForDimension, fStartExLength + fExLength, " ", 1000 * fExLength / 25.4#)
                 Else
                     DrawDimensionLine(Drawing, Diagram, X2 - fAddForDimension, fStartExLength, X2 - fAddForDimension, fStartExLength + fExLength, " ", 1000 * fExLength)
@@ -1301,12 +1299,12 @@ Partial Friend Module DrawExchanger
                 DrawBox(Drawing, XPos, 1 * fStartExLength, XPos + fExDepth, fStartExLength + 1 * fExLength)
 
 
-                If .OutputUnits = 2 Then
+                If .OutputUnits = eUnitOfMeasurement.eInch Then
                     DrawDimensionLine(Drawing, Diagram, XPos, Y1 - fAddForDimension, XPos + fExDepth, Y1 - fAddForDimension, "Depth = ", 1000 * fExDepth / 25.4#)
                 Else
                     DrawDimensionLine(Drawing, Diagram, XPos, Y1 - fAddForDimension, XPos + fExDepth, Y1 - fAddForDimension, "Depth = ", 1000 * fExDepth)
                 End If
-                If .OutputUnits = 2 Then
+                If .OutputUnits = eUnitOfMeasurement.eInch Then
                     DrawDimensionLine(Drawing, Diagram, XPos + fExWidth + 2 * fAddForNumber, fStartExLength, XPos + fExWidth + 2 * fAddForNumber, fStartExLength + fExLength, " ", 1000 * fExLength / 25.4#)
                 Else
                     DrawDimensionLine(Drawing, Diagram, XPos + fExWidth + 2 * fAddForNumber, fStartExLength, XPos + fExWidth + 2 * fAddForNumber, fStartExLength + fExLength, " ", 1000 * fExLength)
@@ -1372,7 +1370,7 @@ Partial Friend Module DrawExchanger
             XCoor = X1 : YCoor = CSng((Y2 - Y1) / 2 + Y1)
             Drawing.TextRotation = 90
             Drawing.ObjectSelect(hfont90)
-            VAlign = 8
+            VAlign = TA_BOTTOM
         Else
             XCoor1(0) = X1 : YCoor1(0) = Y1
             XCoor1(1) = CSng(X1 + 0.04 * fExLength) : YCoor1(1) = CSng(Y1 + 0.01 * fExLength)
@@ -1384,7 +1382,7 @@ Partial Friend Module DrawExchanger
             XCoor1(7) = X2 : YCoor1(7) = Y2
             XCoor = CSng((X2 - X1) / 2 + X1)
             YCoor = Y1
-            VAlign = 0
+            VAlign = TA_TOP
             Drawing.TextRotation = CSng(0)
             Drawing.ObjectSelect(hfont30)
         End If
@@ -1400,11 +1398,11 @@ Partial Friend Module DrawExchanger
         End If
         ' OutputUnits 2 prints one decimal followed by "in"; all other values print whole
         ' millimetres.
-        If Diagram.OutputUnits = 2 Then
-            WriteTextAlign(Drawing, 6, VAlign, XCoor, YCoor, XCoor, YCoor, sLabel + String.Format("{0:F1} in", Number))
+        If Diagram.OutputUnits = eUnitOfMeasurement.eInch Then
+            WriteTextAlign(Drawing, TA_CENTER, VAlign, XCoor, YCoor, XCoor, YCoor, sLabel + String.Format("{0:F1} in", Number))
         Else
             ' CShort rounds the value and throws an OverflowException above 32767 mm.
-            WriteTextAlign(Drawing, 6, VAlign, XCoor, YCoor, XCoor, YCoor, sLabel + Str(CShort(Number)) + " mm")
+            WriteTextAlign(Drawing, TA_CENTER, VAlign, XCoor, YCoor, XCoor, YCoor, sLabel + Str(CShort(Number)) + " mm")
         End If
         ' Rotation is reset so that later text is horizontal.
         Drawing.TextRotation = CSng(0)
@@ -1523,23 +1521,23 @@ Partial Friend Module DrawExchanger
 
     ''' <summary>
     ''' Overrides dimensionA and distance from the elements just before and just after
-    ''' currentLayerTypeElement. Type codes 13, 14 and 15 are eFinXFlow, eMultiPassXFlow and
-    ''' eNumberPassesXFlow. The +1 neighbour is read last, so it wins when both match. Indexes
-    ''' outside 0 to LayerNumberOfElements - 1 are skipped.
+    ''' currentLayerTypeElement when they are crossflow fin or pass elements. The +1 neighbour is
+    ''' read last, so it wins when both match. Indexes outside 0 to LayerNumberOfElements - 1 are
+    ''' skipped.
     ''' </summary>
     Private Sub CheckDimensions(ByVal isInlet As Boolean, ByVal iStre As Integer, ByVal currentLayerTypeElement As Integer, ByVal currentLayer As Integer, ByVal diagram As PlateFinExchangerDiagram, ByRef dimensionA As Double, ByRef distance As Double)
         Dim m As Integer
         With diagram
             For m = -1 To 1 Step 2
                 If currentLayerTypeElement + m >= 0 And currentLayerTypeElement + m < .LayerNumberOfElements(CShort(currentLayer)) Then
-                    If .LayerElementType(CShort(currentLayer), CShort(currentLayerTypeElement + m)) = 13 Then
+                    If .LayerElementType(CShort(currentLayer), CShort(currentLayerTypeElement + m)) = eLayerElement.eFinXFlow Then
                         dimensionA = .LayerElementAxialLength(CShort(currentLayer), CShort(currentLayerTypeElement + m))
                         distance = .LayerElementDistance(CShort(currentLayer), CShort(currentLayerTypeElement + m))
 
-                    ElseIf .LayerElementType(CShort(currentLayer), CShort(currentLayerTypeElement + m)) = 14 Then
+                    ElseIf .LayerElementType(CShort(currentLayer), CShort(currentLayerTypeElement + m)) = eLayerElement.eMultiPassXFlow Then
                         GetPassLengthMultiPass(isInlet, iStre, currentLayerTypeElement + m, currentLayer, m, diagram, dimensionA, distance)
                     ' For a pass-count element, the multi-pass element is the one before it.
-                    ElseIf .LayerElementType(CShort(currentLayer), CShort(currentLayerTypeElement + m)) = 15 Then
+                    ElseIf .LayerElementType(CShort(currentLayer), CShort(currentLayerTypeElement + m)) = eLayerElement.eNumberPassesXFlow Then
                         GetPassLengthMultiPass(isInlet, iStre, currentLayerTypeElement + m - 1, currentLayer, m, diagram, dimensionA, distance)
                     End If
 

@@ -195,7 +195,7 @@ Partial Friend Module DrawExchanger
                         If ReDist And iFlow = 1 Then
                             FDist = F + A
                             FHead = F - FL
-                        ElseIf ReDist Or Not ((iFlow = 1 And InOut = 1) Or (iFlow = -1 And InOut = 2)) Then
+                        ElseIf ReDist Or Not ((iFlow = 1 And InOut = FlowStream.eShellInlet) Or (iFlow = -1 And InOut = FlowStream.eShellOutlet)) Then
                             FHead = F - FL + A
                             If iType Mod 2 <> 0 Then FHead = FHead + A - B
                         End If

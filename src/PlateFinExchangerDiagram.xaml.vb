@@ -351,7 +351,7 @@ Partial Public Class PlateFinExchangerDiagram
             ' stack the offset.
             If DistPos = -1 Then
                 m_DistributorType(1, iStream) = -m_DistributorType(1, iStream)
-            ElseIf DistPos = 10 Then
+            ElseIf DistPos = eHeaderSide.eBothSides Then
                 m_DistributorType(1, iStream) = m_DistributorType(1, iStream) + 10
             Else
                 ' Any other side removes both encodings. It strips a negative sign and one +10
@@ -510,7 +510,7 @@ Partial Public Class PlateFinExchangerDiagram
             m_DistributorSide(2, iStream) = DistPos
             If DistPos = -1 Then
                 m_DistributorType(2, iStream) = -m_DistributorType(2, iStream)
-            ElseIf DistPos = 10 Then
+            ElseIf DistPos = eHeaderSide.eBothSides Then
                 m_DistributorType(2, iStream) = m_DistributorType(2, iStream) + 10
             Else
                 m_DistributorType(2, iStream) = Math.Abs(m_DistributorType(2, iStream))
@@ -579,7 +579,7 @@ Partial Public Class PlateFinExchangerDiagram
             ' normalizing it.
             If DistPos = -1 Then
                 m_RedistributorType(iStream) = -Math.Abs(m_RedistributorType(iStream))
-            ElseIf DistPos = 10 Then
+            ElseIf DistPos = eHeaderSide.eBothSides Then
                 m_RedistributorType(iStream) = m_RedistributorType(iStream) + 10
             End If
         End Set
@@ -855,7 +855,7 @@ Partial Public Class PlateFinExchangerDiagram
             m_IntermediateDistributorType(iStream) = Value
             If DistPos = -1 Then
                 m_IntermediateDistributorType(iStream) = -Math.Abs(m_IntermediateDistributorType(iStream))
-            ElseIf DistPos = 10 Then
+            ElseIf DistPos = eHeaderSide.eBothSides Then
                 m_IntermediateDistributorType(iStream) = m_IntermediateDistributorType(iStream) + 10
             End If
         End Set
