@@ -172,23 +172,23 @@ Partial Friend Module DrawExchanger
                             Case 2, 3
                                 Select Case l2
                                     Case 1
-                                        If CSng(fAddToLength) < .InletDimensionB(iScan) Then fAddToLength = .InletDimensionB(iScan)
+                                        If fAddToLength < .InletDimensionB(iScan) Then fAddToLength = .InletDimensionB(iScan)
                                     Case 2
-                                        If CSng(fAddToLength) < .OutletDimensionB(iScan) Then fAddToLength = .OutletDimensionB(iScan)
+                                        If fAddToLength < .OutletDimensionB(iScan) Then fAddToLength = .OutletDimensionB(iScan)
                                 End Select
                             Case 4, 6
                                 Select Case l2
                                     Case 1
-                                        If CSng(fAddToWidth) < .InletDimensionA(iScan) Then fAddToWidth = .InletDimensionA(iScan)
+                                        If fAddToWidth < .InletDimensionA(iScan) Then fAddToWidth = .InletDimensionA(iScan)
                                     Case 2
-                                        If CSng(fAddToWidth) < .OutletDimensionA(iScan) Then fAddToWidth = .OutletDimensionA(iScan)
+                                        If fAddToWidth < .OutletDimensionA(iScan) Then fAddToWidth = .OutletDimensionA(iScan)
                                 End Select
                             Case 5, 7
                                 Select Case l2
                                     Case 1
-                                        If CSng(fAddToWidth) < .InletDimensionB(iScan) Then fAddToWidth = .InletDimensionB(iScan)
+                                        If fAddToWidth < .InletDimensionB(iScan) Then fAddToWidth = .InletDimensionB(iScan)
                                     Case 2
-                                        If CSng(fAddToWidth) < .OutletDimensionB(iScan) Then fAddToWidth = .OutletDimensionB(iScan)
+                                        If fAddToWidth < .OutletDimensionB(iScan) Then fAddToWidth = .OutletDimensionB(iScan)
                                 End Select
                         End Select
                     Next l2
@@ -284,7 +284,7 @@ Partial Friend Module DrawExchanger
                 'draw sketch for other end at the side
                 DrawLine(Drawing, fExWidth / 2 + fAddForNumber, 0, CSng(fExWidth / 2 + fAddForNumber + (X2 / 2.7 - X2 / 4)), 0)
                 Drawing.ObjectSelect(hfont40)
-                WriteTextAlign(Drawing, TA_LEFT, TA_BASELINE, CSng(fExWidth / 2 + fAddForNumber + fAddToWidth), 0, CSng(fExWidth / 2 + fAddForNumber + fAddToWidth), 0, "End A")
+                WriteTextAlign(Drawing, TA_LEFT, TA_BASELINE, fExWidth / 2 + fAddForNumber + fAddToWidth, 0, fExWidth / 2 + fAddForNumber + fAddToWidth, 0, "End A")
             Else
                 DrawLine(Drawing, X2 / 4, 0, X2 / 2.7, 0)
                 Drawing.ObjectSelect(hfont40)
@@ -339,7 +339,7 @@ Partial Friend Module DrawExchanger
                 ' labels drawn from here on.
                 NumGrid = 0
                 'call the draw function for the selected layer
-                sb_DrawLayer(Drawing, Diagram, m_Layer, (True))
+                sb_DrawLayer(Drawing, Diagram, m_Layer, True)
                 iScan = SetTextColor(Drawing, QBColor(2))
                 iScan = SetTextColor(Drawing, QBColor(Black))
 
@@ -615,7 +615,7 @@ Partial Friend Module DrawExchanger
 
                 Drawing.ObjectSelect(hfont30)
 
-                If InOut = FlowStream.eShellOutlet Then jScan = CShort(-iFlow)
+                If InOut = FlowStream.eShellOutlet Then jScan = -iFlow
                 lSign = -1 : lSignOther = 1
                 If iDistributorType > 0 And iDistributorType < 10 Then lSign = 1
                 If iDistributorType < 0 Then lSignOther = -1
@@ -666,7 +666,7 @@ Partial Friend Module DrawExchanger
                         End If
 
                     Else
-                        XPos = CSng(.EffectiveWidth / 2 + .SideBarWidth)
+                        XPos = .EffectiveWidth / 2 + .SideBarWidth
                         YPos = .StartOfEffLength
                         If InOut = FlowStream.eShellInlet Then
                             ' YPos walks to the centre of the inlet pass. Example: start 0, passes
@@ -687,7 +687,7 @@ Partial Friend Module DrawExchanger
                             ' lSpacing is -1 when the inlet and outlet pass numbers differ by an
                             ' even count and 0 when they differ by an odd count. For an inlet it
                             ' keeps its default of 0.
-                            If Math.Abs(CShort(.OutletPassNumber(iStre) - .InletPassNumber(iStre))) Mod 2 <> 0 Then
+                            If Math.Abs(.OutletPassNumber(iStre) - .InletPassNumber(iStre)) Mod 2 <> 0 Then
                                 lSpacing = 0
                             Else
                                 lSpacing = -1
@@ -799,7 +799,7 @@ Partial Friend Module DrawExchanger
                                     If InOut = FlowStream.eShellInlet Then
                                         sb_CompactNozzle_ud(Drawing, -1, (-SPlace) * XPos, YPos, .InletNozzleDiameter(iStre), CSng(Radius + 0.03), CSng(.InletNozzleDiameter(iStre) + 0.02), 0.01, Radius, Intermediate)
                                     Else
-                                        sb_CompactNozzle_ud(Drawing, CShort(-1), (-SPlace) * XPos, YPos, .OutletNozzleDiameter(iStre), CSng(Radius + 0.03), CSng(.OutletNozzleDiameter(iStre) + 0.02), 0.01, Radius, Intermediate)
+                                        sb_CompactNozzle_ud(Drawing, -1, (-SPlace) * XPos, YPos, .OutletNozzleDiameter(iStre), CSng(Radius + 0.03), CSng(.OutletNozzleDiameter(iStre) + 0.02), 0.01, Radius, Intermediate)
                                     End If
 
                                     sb_arrow_ud(Drawing, (-SPlace) * XPos, YPos - (fAddToLength + fAddForArrow), iFlow, iStre)
@@ -940,7 +940,7 @@ Partial Friend Module DrawExchanger
 
                             ' Type 20 repeats the header, nozzle and arrow on the opposite edge.
                             If iDistributorType = 20 Then
-                                SPlace = CShort(-SPlace)
+                                SPlace = -SPlace
                                 DrawSemiCircle(Drawing, SPlace * XPos, YPos, Radius, 1 + SPlace)
                                 If InOut = FlowStream.eShellInlet Then
                                     sb_CompactNozzle_lr(Drawing, (-SPlace), (SPlace * XPos), YPos, .InletNozzleDiameter(iStre), CSng(Radius + 0.03), CSng(.InletNozzleDiameter(iStre) + 0.02), 0.01, Radius, Intermediate)
@@ -1119,15 +1119,15 @@ Partial Friend Module DrawExchanger
         xlen = XSize / 40
         x = X1
         'determine the outline of the arrow
-        iY(0) = CSng(x + i * xlen) : jY(0) = Y
+        iY(0) = x + i * xlen : jY(0) = Y
         ' Seven points cover the tip, the head corners and the shaft. x is the head base, and the
         ' tail ends xlen behind it.
-        iY(1) = x : jY(1) = CSng(Y + xlen / 2)
-        iY(2) = x : jY(2) = CSng(Y + ywidth / 2)
-        iY(3) = CSng(x - i * xlen) : jY(3) = CSng(Y + ywidth / 2)
-        iY(4) = CSng(x - i * xlen) : jY(4) = CSng(Y - ywidth / 2)
-        iY(5) = x : jY(5) = CSng(Y - ywidth / 2)
-        iY(6) = x : jY(6) = CSng(Y - xlen / 2)
+        iY(1) = x : jY(1) = Y + xlen / 2
+        iY(2) = x : jY(2) = Y + ywidth / 2
+        iY(3) = x - i * xlen : jY(3) = Y + ywidth / 2
+        iY(4) = x - i * xlen : jY(4) = Y - ywidth / 2
+        iY(5) = x : jY(5) = Y - ywidth / 2
+        iY(6) = x : jY(6) = Y - xlen / 2
 
         If ReDist = True Or Intermediate Then
             DrawLine(Drawing, iY(0), Y, iY(3), Y)
@@ -1150,7 +1150,7 @@ Partial Friend Module DrawExchanger
         ' Labels go to the left of arrows at negative x (right-aligned) and to the right of all
         ' others. Str puts a leading space before non-negative numbers.
         If x < 0 Then
-            WriteTextAlign(Drawing, TA_RIGHT, TA_BASELINE, x - xlen, ystr + xlen / 2, x - xlen, ystr - xlen / 2, Str(CShort(n)))
+            WriteTextAlign(Drawing, TA_RIGHT, TA_BASELINE, x - xlen, ystr + xlen / 2, x - xlen, ystr - xlen / 2, Str(n))
             ' NumGrid is incremented before storing, so index 0 stays unused and at most 80 labels
             ' fit between resets.
             NumGrid = NumGrid + 1
@@ -1159,7 +1159,7 @@ Partial Friend Module DrawExchanger
             nGrid(NumGrid) = n
 
         Else
-            WriteTextAlign(Drawing, TA_LEFT, TA_BASELINE, x + xlen, ystr + xlen / 2, x + xlen, ystr - xlen / 2, Str(CShort(n)))
+            WriteTextAlign(Drawing, TA_LEFT, TA_BASELINE, x + xlen, ystr + xlen / 2, x + xlen, ystr - xlen / 2, Str(n))
             NumGrid = NumGrid + 1
             xGrid(NumGrid) = x
             yGrid(NumGrid) = ystr
@@ -1191,13 +1191,13 @@ Partial Friend Module DrawExchanger
         xlen = XSize / 40
         ywidth = XSize / 100
         'determine the outline of the arrow
-        iY(0) = X : jY(0) = CSng(Y + i * xlen)
-        iY(1) = CSng(X - xlen / 2) : jY(1) = Y
-        iY(2) = CSng(X - ywidth / 2) : jY(2) = Y
-        iY(3) = CSng(X - ywidth / 2) : jY(3) = CSng(Y - i * xlen)
-        iY(4) = CSng(X + ywidth / 2) : jY(4) = CSng(Y - i * xlen)
-        iY(5) = CSng(X + ywidth / 2) : jY(5) = Y
-        iY(6) = CSng(X + xlen / 2) : jY(6) = Y
+        iY(0) = X : jY(0) = Y + i * xlen
+        iY(1) = X - xlen / 2 : jY(1) = Y
+        iY(2) = X - ywidth / 2 : jY(2) = Y
+        iY(3) = X - ywidth / 2 : jY(3) = Y - i * xlen
+        iY(4) = X + ywidth / 2 : jY(4) = Y - i * xlen
+        iY(5) = X + ywidth / 2 : jY(5) = Y
+        iY(6) = X + xlen / 2 : jY(6) = Y
 
         DrawPolygon(Drawing, 7, iY, jY)
 
@@ -1216,13 +1216,13 @@ Partial Friend Module DrawExchanger
         ' Labels go below arrows at negative ystr (TA_BOTTOM) and above all others, xlen from the
         ' arrow base, centred (TA_CENTER).
         If ystr < 0 Then
-            WriteTextAlign(Drawing, TA_CENTER, TA_BOTTOM, xStr, ystr - xlen, X, ystr - xlen, Str(CShort(n)))
+            WriteTextAlign(Drawing, TA_CENTER, TA_BOTTOM, xStr, ystr - xlen, X, ystr - xlen, Str(n))
             NumGrid = NumGrid + 1
             xGrid(NumGrid) = xStr
             yGrid(NumGrid) = ystr
             nGrid(NumGrid) = n
         Else
-            WriteTextAlign(Drawing, TA_CENTER, TA_TOP, xStr, ystr + xlen, X, ystr + xlen, Str(CShort(n)))
+            WriteTextAlign(Drawing, TA_CENTER, TA_TOP, xStr, ystr + xlen, X, ystr + xlen, Str(n))
             NumGrid = NumGrid + 1
             xGrid(NumGrid) = xStr
             yGrid(NumGrid) = ystr
@@ -1249,7 +1249,7 @@ Partial Friend Module DrawExchanger
             ' Resets the label list; every arrow drawn below adds to it.
             NumGrid = 0
 
-            DrawBox(Drawing, -fExWidth / 2, 1 * fStartExLength, fExWidth / 2, fStartExLength + 1 * fExLength)
+            DrawBox(Drawing, -fExWidth / 2, fStartExLength, fExWidth / 2, fStartExLength + fExLength)
 
             'draw the title block
             Drawing.ObjectSelect(hfont30)
@@ -1277,7 +1277,7 @@ Partial Friend Module DrawExchanger
                 XPos = X2 - 2 * fAddForDimension - fAddForNumber - fExDepth / 2
 
 
-                DrawBox(Drawing, XPos - fExDepth / 2, 1 * fStartExLength, XPos + fExDepth / 2, fStartExLength + 1 * fExLength)
+                DrawBox(Drawing, XPos - fExDepth / 2, fStartExLength, XPos + fExDepth / 2, fStartExLength + fExLength)
 
                 If .OutputUnits = eUnitOfMeasurement.eInch Then
                     DrawDimensionLine(Drawing, Diagram, XPos - fExDepth / 2, Y1 - fAddForDimension, XPos + fExDepth / 2, Y1 - fAddForDimension, "Depth = ", 1000 * fExDepth / 25.4#)
@@ -1296,7 +1296,7 @@ Partial Friend Module DrawExchanger
                 'draw the other side sketch to the left of the exchanger
                 XPos = CSng(fExWidth / 2 + XSize / 20 + fAddForNumber + fAddToWidth + (X2 / 2.7 - X2 / 4))
 
-                DrawBox(Drawing, XPos, 1 * fStartExLength, XPos + fExDepth, fStartExLength + 1 * fExLength)
+                DrawBox(Drawing, XPos, fStartExLength, XPos + fExDepth, fStartExLength + fExLength)
 
 
                 If .OutputUnits = eUnitOfMeasurement.eInch Then
@@ -1326,7 +1326,7 @@ Partial Friend Module DrawExchanger
                     ' 0.3 with spacing 0.05 give boxes at 0 to 0.3 and 0.35 to 0.65.
                     For Pass = 1 To .NumberOfCrossflowPasses
                         DrawBox(Drawing, -.EffectiveWidth / 2, YPos, .EffectiveWidth / 2, YPos + .PassLength(Pass))
-                        YPos = CSng(YPos + .PassLength(Pass) + fSpacingBetweenPasses)
+                        YPos = YPos + .PassLength(Pass) + fSpacingBetweenPasses
                     Next Pass
 
                     Drawing.ObjectDelete(iPen)
@@ -1335,7 +1335,7 @@ Partial Friend Module DrawExchanger
                     If Not Drawing.DXF Then iPen = Drawing.PenCreate(0, 0, i0)
                     If Not Drawing.DXF Then Drawing.ObjectSelect(iPen)
 
-                    DrawBox(Drawing, -.EffectiveWidth / 2, 1 * .StartOfEffLength, .EffectiveWidth / 2, .StartOfEffLength + .EffectiveLength)
+                    DrawBox(Drawing, -.EffectiveWidth / 2, .StartOfEffLength, .EffectiveWidth / 2, .StartOfEffLength + .EffectiveLength)
 
                     Drawing.ObjectDelete(iPen)
                 End If
@@ -1367,7 +1367,7 @@ Partial Friend Module DrawExchanger
             XCoor1(5) = CSng(X2 + 0.01 * fExLength) : YCoor1(5) = CSng(Y2 - 0.04 * fExLength)
             XCoor1(6) = CSng(X2 - 0.01 * fExLength) : YCoor1(6) = CSng(Y2 - 0.04 * fExLength)
             XCoor1(7) = X2 : YCoor1(7) = Y2
-            XCoor = X1 : YCoor = CSng((Y2 - Y1) / 2 + Y1)
+            XCoor = X1 : YCoor = (Y2 - Y1) / 2 + Y1
             Drawing.TextRotation = 90
             Drawing.ObjectSelect(hfont90)
             VAlign = TA_BOTTOM
@@ -1380,10 +1380,10 @@ Partial Friend Module DrawExchanger
             XCoor1(5) = CSng(X2 - 0.04 * fExLength) : YCoor1(5) = CSng(Y2 + 0.01 * fExLength)
             XCoor1(6) = CSng(X2 - 0.04 * fExLength) : YCoor1(6) = CSng(Y2 - 0.01 * fExLength)
             XCoor1(7) = X2 : YCoor1(7) = Y2
-            XCoor = CSng((X2 - X1) / 2 + X1)
+            XCoor = (X2 - X1) / 2 + X1
             YCoor = Y1
             VAlign = TA_TOP
-            Drawing.TextRotation = CSng(0)
+            Drawing.TextRotation = 0
             Drawing.ObjectSelect(hfont30)
         End If
         ' DXF puts the line on DXF layer 8. On screen the heads are filled with the black brush,
@@ -1405,7 +1405,7 @@ Partial Friend Module DrawExchanger
             WriteTextAlign(Drawing, TA_CENTER, VAlign, XCoor, YCoor, XCoor, YCoor, sLabel + Str(CShort(Number)) + " mm")
         End If
         ' Rotation is reset so that later text is horizontal.
-        Drawing.TextRotation = CSng(0)
+        Drawing.TextRotation = 0
     End Sub
     ''' <summary>
     ''' All wrappers take metres and pass values × 1000 to Drawing. On a drawing sheet Y is negated.

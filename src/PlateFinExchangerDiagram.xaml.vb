@@ -1040,7 +1040,7 @@ Partial Public Class PlateFinExchangerDiagram
         ' The flag stays set while the shell handles the event, so a call back into Zoom does not
         ' apply the same zoom to the diagram a second time.
         m_bIgnoreShellZoom = True
-        RaiseEvent ShellZoomChanged(Me, New AspenTech.EDR.Infrastructure.Events.ShellZoomChangedEventArgs((newZoomFactor)))
+        RaiseEvent ShellZoomChanged(Me, New AspenTech.EDR.Infrastructure.Events.ShellZoomChangedEventArgs(newZoomFactor))
         ' Reset the ignoring flag
         m_bIgnoreShellZoom = False
     End Sub
