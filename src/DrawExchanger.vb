@@ -370,24 +370,23 @@ Partial Friend Module DrawExchanger
         Dim Y1, Y2, Y3 As Single
         Dim iPen As Integer
         Dim WhichHotDist As Short
-        Dim iColorOfHotDist As Integer
+        Dim iColorOfDist As Integer
         Dim jScan As Short
         Dim XLeft, YMid As Single
-        ' The pen colour follows iHot. For DXF no pen is made, and iPen and iColorOfHotDist stay
-        ' 0.
+        ' The pen colour follows iHot. For DXF no pen is made, and iPen and iColorOfDist stay 0.
         If Not Drawing.DXF Then
             If iHot(iStre) = 1 Then
                 iPen = Drawing.PenCreate(0, 0, iColHotDist)
                 Drawing.ObjectSelect(iPen)
-                iColorOfHotDist = iColHotDist
+                iColorOfDist = iColHotDist
             ElseIf iHot(iStre) = 0 Then
                 iPen = Drawing.PenCreate(0, 0, iColColdDist)
                 Drawing.ObjectSelect(iPen)
-                iColorOfHotDist = iColColdDist
+                iColorOfDist = iColColdDist
             Else
                 iPen = Drawing.PenCreate(0, 0, iGreyOut)
                 Drawing.ObjectSelect(iPen)
-                iColorOfHotDist = iGreyOut
+                iColorOfDist = iGreyOut
             End If
         End If
         'set lsign and lSignOther to deal with the shuffle chamber conditions
@@ -567,7 +566,7 @@ Partial Friend Module DrawExchanger
                 Y3 = F - FL
                 DrawBox(Drawing, -fExWidth / 2, Y1, fExWidth / 2, Y3)
                 Drawing.ObjectSelect(hfont40)
-                SPlace = SetTextColor(Drawing, iColorOfHotDist)
+                SPlace = SetTextColor(Drawing, iColorOfDist)
                 ' The label is centred in the redistributor box (TA_CENTER) in the stream's colour.
                 WriteTextAlign(Drawing, TA_CENTER, TA_BASELINE, 0, (Y1 + Y3) / 2, 0, (Y1 + Y3) / 2, "redist.")
             Case Else
@@ -594,19 +593,19 @@ Partial Friend Module DrawExchanger
         Dim lSpacing As Short
         Dim XPos, YPos, Radius As Single
         Dim lSign, lSignOther, WhichHotDist, jScan As Short
-        Dim lTemp As Single
+        Dim NozzleDiam As Single
         With Diagram
 
             ' Nothing is drawn when InternalThermosyphon is set, iStre equals
             ' FlowStream.eShellInlet and the nozzle diameter is below 0.0001.
             If InOut = FlowStream.eShellInlet Then
-                lTemp = .InletNozzleDiameter(iStre)
+                NozzleDiam = .InletNozzleDiameter(iStre)
             Else
-                lTemp = .OutletNozzleDiameter(iStre)
+                NozzleDiam = .OutletNozzleDiameter(iStre)
             End If
 
             'If Internal Thermosyphon Headers without nozzles are present then no nozzles are drawn
-            If Not (.InternalThermosyphon And iStre = FlowStream.eShellInlet And lTemp < 0.0001) Then
+            If Not (.InternalThermosyphon And iStre = FlowStream.eShellInlet And NozzleDiam < 0.0001) Then
 
                 If Not Drawing.DXF Then
                     iPen = Drawing.PenCreate(0, 0, iColHeader)
@@ -1089,7 +1088,7 @@ Partial Friend Module DrawExchanger
     Private Sub sb_arrow_lr(ByRef Drawing As EDRDraw, ByRef X1 As Single, ByRef Y As Single, ByRef i As Short, ByRef n As Short, ByRef PartialDrawOff As Boolean, ByRef ReDist As Boolean, ByRef Intermediate As Boolean)
         Dim ywidth, xlen, x As Single
         Dim iPen As Integer
-        Dim iY(6), jY(6) As Single
+        Dim xPoint(6), yPoint(6) As Single
         Dim ystr As Single
         Dim NPen, NColorPen As Short
         ' Draw-off, redistributor and intermediate arrows use pen style 2 at width 1.
@@ -1119,20 +1118,20 @@ Partial Friend Module DrawExchanger
         xlen = XSize / 40
         x = X1
         'determine the outline of the arrow
-        iY(0) = x + i * xlen : jY(0) = Y
+        xPoint(0) = x + i * xlen : yPoint(0) = Y
         ' Seven points cover the tip, the head corners and the shaft. x is the head base, and the
         ' tail ends xlen behind it.
-        iY(1) = x : jY(1) = Y + xlen / 2
-        iY(2) = x : jY(2) = Y + ywidth / 2
-        iY(3) = x - i * xlen : jY(3) = Y + ywidth / 2
-        iY(4) = x - i * xlen : jY(4) = Y - ywidth / 2
-        iY(5) = x : jY(5) = Y - ywidth / 2
-        iY(6) = x : jY(6) = Y - xlen / 2
+        xPoint(1) = x : yPoint(1) = Y + xlen / 2
+        xPoint(2) = x : yPoint(2) = Y + ywidth / 2
+        xPoint(3) = x - i * xlen : yPoint(3) = Y + ywidth / 2
+        xPoint(4) = x - i * xlen : yPoint(4) = Y - ywidth / 2
+        xPoint(5) = x : yPoint(5) = Y - ywidth / 2
+        xPoint(6) = x : yPoint(6) = Y - xlen / 2
 
         If ReDist = True Or Intermediate Then
-            DrawLine(Drawing, iY(0), Y, iY(3), Y)
+            DrawLine(Drawing, xPoint(0), Y, xPoint(3), Y)
         Else
-            DrawPolygon(Drawing, 7, iY, jY)
+            DrawPolygon(Drawing, 7, xPoint, yPoint)
         End If
 
         Drawing.ObjectSelect(NewPen)
@@ -1174,7 +1173,7 @@ Partial Friend Module DrawExchanger
     Private Sub sb_arrow_ud(ByRef Drawing As EDRDraw, ByRef X As Single, ByRef Y As Single, ByRef i As Short, ByRef n As Short)
         Dim ywidth, xStr, xlen As Single
         Dim iPen As Integer
-        Dim iY(6), jY(6) As Single
+        Dim xPoint(6), yPoint(6) As Single
         Dim ystr As Single
 
         If iHot(n) = 1 Then
@@ -1191,15 +1190,15 @@ Partial Friend Module DrawExchanger
         xlen = XSize / 40
         ywidth = XSize / 100
         'determine the outline of the arrow
-        iY(0) = X : jY(0) = Y + i * xlen
-        iY(1) = X - xlen / 2 : jY(1) = Y
-        iY(2) = X - ywidth / 2 : jY(2) = Y
-        iY(3) = X - ywidth / 2 : jY(3) = Y - i * xlen
-        iY(4) = X + ywidth / 2 : jY(4) = Y - i * xlen
-        iY(5) = X + ywidth / 2 : jY(5) = Y
-        iY(6) = X + xlen / 2 : jY(6) = Y
+        xPoint(0) = X : yPoint(0) = Y + i * xlen
+        xPoint(1) = X - xlen / 2 : yPoint(1) = Y
+        xPoint(2) = X - ywidth / 2 : yPoint(2) = Y
+        xPoint(3) = X - ywidth / 2 : yPoint(3) = Y - i * xlen
+        xPoint(4) = X + ywidth / 2 : yPoint(4) = Y - i * xlen
+        xPoint(5) = X + ywidth / 2 : yPoint(5) = Y
+        xPoint(6) = X + xlen / 2 : yPoint(6) = Y
 
-        DrawPolygon(Drawing, 7, iY, jY)
+        DrawPolygon(Drawing, 7, xPoint, yPoint)
 
         Drawing.ObjectSelect(NewPen)
         Drawing.ObjectDelete(iPen)

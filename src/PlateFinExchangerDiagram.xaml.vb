@@ -980,14 +980,14 @@ Partial Public Class PlateFinExchangerDiagram
         ' The drawing area is fitted inside the control at the preferred height-to-width ratio.
         ' With ratio 1 and an 800 by 600 control, 600 < 800, so the area becomes 600 by 600. With
         ' 600 by 800, it also becomes 600 by 600.
-        Dim oldValue As Single = PreferredAspectRatio()
-        Dim newValue As Single
-        newValue = 1 / oldValue
-        If Me.Diagram.ActualHeight < oldValue * Me.Diagram.ActualWidth Then
-            Me.Diagram.DiagramWidth = newValue * Me.Diagram.ActualHeight
+        Dim heightPerWidth As Single = PreferredAspectRatio()
+        Dim widthPerHeight As Single
+        widthPerHeight = 1 / heightPerWidth
+        If Me.Diagram.ActualHeight < heightPerWidth * Me.Diagram.ActualWidth Then
+            Me.Diagram.DiagramWidth = widthPerHeight * Me.Diagram.ActualHeight
             Me.Diagram.DiagramHeight = Me.Diagram.ActualHeight
         Else
-            Me.Diagram.DiagramHeight = oldValue * Me.Diagram.ActualWidth
+            Me.Diagram.DiagramHeight = heightPerWidth * Me.Diagram.ActualWidth
             Me.Diagram.DiagramWidth = Me.Diagram.ActualWidth
         End If
 
