@@ -340,8 +340,8 @@ Partial Friend Module DrawExchanger
                 NumGrid = 0
                 'call the draw function for the selected layer
                 sb_DrawLayer(Drawing, Diagram, m_Layer, True)
-                iScan = SetTextColor(Drawing, QBColor(2))
-                iScan = SetTextColor(Drawing, QBColor(Black))
+                SetTextColor(Drawing, QBColor(2))
+                SetTextColor(Drawing, QBColor(Black))
 
             End Select
 
@@ -566,7 +566,7 @@ Partial Friend Module DrawExchanger
                 Y3 = F - FL
                 DrawBox(Drawing, -fExWidth / 2, Y1, fExWidth / 2, Y3)
                 Drawing.ObjectSelect(hfont40)
-                SPlace = SetTextColor(Drawing, iColorOfDist)
+                SetTextColor(Drawing, iColorOfDist)
                 ' The label is centred in the redistributor box (TA_CENTER) in the stream's colour.
                 WriteTextAlign(Drawing, TA_CENTER, TA_BASELINE, 0, (Y1 + Y3) / 2, 0, (Y1 + Y3) / 2, "redist.")
             Case Else

@@ -93,9 +93,6 @@ Partial Public Class PlateFinExchangerDiagram
     Dim ZoomedTop As Single
     Dim ZoomedBottom As Single
 
-    ''' <summary>
-    ''' In VB, Dim in a class body declares a Private field.
-    ''' </summary>
     Dim XL As Single, XS As Single
     Dim YS As Single, YL As Single
     Dim bBox As Boolean
@@ -110,7 +107,6 @@ Partial Public Class PlateFinExchangerDiagram
     Private Const def_Margin As Double = 30
     Private zoomRectangle As System.Windows.Shapes.Rectangle
     Private zoomRectangleStrokeDashArray As Double() = New Double() {1, 1}
-    Private m_ignoreShellZoom As Boolean
 
     Public Event ConvertLength(Sender As Object, e As ConvertLengthEventArgs)
     Public Event ShellZoomChanged(Sender As Object, e As AspenTech.EDR.Infrastructure.Events.ShellZoomChangedEventArgs)
@@ -966,8 +962,6 @@ Partial Public Class PlateFinExchangerDiagram
         m_ThickPen = m_NewPen
         m_AnyFont = Drawing.StockObjectSelect(SYSTEM_FONT)
         Drawing.DXF = False 'no dxf
-
-        m_ignoreShellZoom = False
     End Sub
 
     Private Sub RestoreDiagram()
